@@ -151,10 +151,10 @@ Module TelCLI
                             If Not My.Computer.FileSystem.FileExists(value) Then
                                 value = p.TrimEnd("\"c) & "\" & value
                                 If Not My.Computer.FileSystem.FileExists(value) Then
-                                    value = ""
                                     Console.ForegroundColor = ConsoleColor.Red
-                                    Console.WriteLine(ControlChars.NewLine & Date.Now.ToString(DateFormat) & " - Script file not found; " & CmdHash("s"))
+                                    Console.WriteLine(ControlChars.NewLine & Date.Now.ToString(DateFormat) & " - Script file not found; " & value)
                                     Console.ForegroundColor = oldcolor
+                                    value = ""
                                 End If
                             End If
                         Else
@@ -529,9 +529,9 @@ Module TelCLI
         Catch
         End Try
 
-        ' Path.GetPathRoot gives a root like "C:\", and the trailing backslash is removed to get
-        ' the DeviceID form "C:".
-        Dim systemdrive As String = Path.GetPathRoot(Environment.SystemDirectory)
+        ' Path.GetPathRoot gives a root like "C:\" ("/" where SystemDirectory is empty), and the
+        ' trailing backslash is removed to get the DeviceID form "C:".
+        Dim systemdrive As String = Path.GetPathRoot(Environment.SystemDirectory & Path.DirectorySeparatorChar)
         Dim driveletter As String = systemdrive.TrimEnd("\"c)
 
         ' Get partition of the logical disk where system root directory resides.
