@@ -138,12 +138,13 @@ Module TelCLI
                         Dim value As String = ""
                         If command = "s" Then
                             ' The greedy pattern spans from the first to the last double quote
-                            ' anywhere on the command line.
-                            If Regex.Match(Environment.CommandLine, """.+""").Success Then
-                                value = Regex.Match(Environment.CommandLine, """(.+)""").Groups(1).Value.ToString.Replace("""", "")
+                            ' in this option's own piece of the command line.
+                            If Regex.Match(CmdArray(i), """.+""").Success Then
+                                value = Regex.Match(CmdArray(i), """(.+)""").Groups(1).Value.ToString.Replace("""", "")
                             ElseIf Regex.Match(Environment.CommandLine, "\-s\s.+").Success Then
-                                ' Without quotes, the path runs from "-s " to the end of the line.
-                                value = Regex.Match(Environment.CommandLine, "\-s\s(.+)(\-|$)").Groups(1).Value.Trim.Replace("""", "")
+                                ' Without quotes, the path runs from "-s " to the next " -" or the
+                                ' end of the line.
+                                value = Regex.Match(Environment.CommandLine, "\-s\s(.+?)(\s\-|$)").Groups(1).Value.Trim.Replace("""", "")
                             End If
                             ' A path that does not exist as given is tried relative to the current
                             ' directory. If neither exists the value is cleared and the option is
@@ -243,12 +244,16 @@ Module TelCLI
                                 ' negotiation.
                                 If client.Client.Poll(-1, SelectMode.SelectRead) Then
                                     bytesread = netStream.Read(buffer, 0, buffer.Length)
+                                    ' A full buffer grows while more is queued, so a burst longer
+                                    ' than 128 bytes is parsed whole.
+                                    While bytesread = buffer.Length AndAlso netStream.DataAvailable
+                                        ReDim Preserve buffer(buffer.Length + 127)
+                                        bytesread += netStream.Read(buffer, bytesread, buffer.Length - bytesread)
+                                    End While
                                 End If
                                 If buffer(0) > 254 Then
                                     ' Trimming to the bytes actually read lets the scan stop at
-                                    ' the data end. A command cut off at the end of a 128-byte
-                                    ' read indexes past the array, and the outer handler then ends
-                                    ' the session.
+                                    ' the data end.
                                     ReDim Preserve buffer(bytesread - 1)
                                     Dim Index As Integer = 0
                                     Do

@@ -15,7 +15,7 @@ Public Class TelCLITests
 
     ''' <summary>Runs TelCLI.exe from programFolder in the test's own folder; returns its output.</summary>
     Private Function Run(ByVal programFolder As String, ByVal arguments As String, Optional ByRef exitCode As Integer = 0) As String
-        Dim start As New ProcessStartInfo("mono", Path.Combine(programFolder, "TelCLI.exe") & " " & arguments) With {
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(programFolder, "TelCLI.exe") & """ " & arguments) With {
             .WorkingDirectory = Folder, .RedirectStandardOutput = True, .UseShellExecute = False}
         start.Environment("MONO_IOMAP") = "all"
         Using p As Process = Process.Start(start)
@@ -70,6 +70,14 @@ Public Class TelCLITests
         Assert.Contains("Firmware Version 1.2", output)
         Assert.DoesNotContain("Password:", output)
         Assert.DoesNotContain("Admin", output)
+
+        ' A quoted program path, the script before other options, and 129 bytes of WILL STATUS.
+        Dim willStatus As Byte() = Enumerable.Repeat(New Byte() {255, 251, 5}, 43).SelectMany(Function(b) b).ToArray()
+        device = New FakeDevice(willStatus, 129, "$ ")
+        Directory.CreateSymbolicLink(Path.Combine(Folder, "tel cli"), BuildFolder)
+        Script("""$"",""expect"",""no""", """exit"",""send"",""no""")
+        Run(Path.Combine(Folder, "tel cli"), "127.0.0.1 -s script.txt -r " & device.Port & " -t 5")
+        Assert.Equal(Bytes(255, 253, 3) & String.Concat(Enumerable.Repeat(Bytes(255, 254, 5), 43)) & "exit" & vbCrLf, device.ReceivedText())
     End Sub
 
     <Fact>
