@@ -266,8 +266,8 @@ Module TelCLI
                                                         ' Each reply grows DataSend by its own length and is
                                                         ' copied into the newly added tail.
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim WillEcho As Byte() = {255, 252, 1}
-                                                        Array.Copy(WillEcho, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim WontEcho As Byte() = {255, 252, 1}
+                                                        Array.Copy(WontEcho, 0, DataSend, DataSend.Length - 3, 3)
                                                     Case &H18
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
                                                         Dim WillTermType As Byte() = {255, 251, 24}
@@ -280,28 +280,28 @@ Module TelCLI
                                                         Array.Copy(WillWindowSize, 0, DataSend, DataSend.Length - 12, 12)
                                                     Case &H20
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim WillSpeed As Byte() = {&HFF, &HFC, &H20}
-                                                        Array.Copy(WillSpeed, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim WontTerminalSpeed As Byte() = {&HFF, &HFC, &H20}
+                                                        Array.Copy(WontTerminalSpeed, 0, DataSend, DataSend.Length - 3, 3)
                                                     Case &H21
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim DoSpeed As Byte() = {&HFF, &HFB, &H21}
-                                                        Array.Copy(DoSpeed, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim WillFlowControl As Byte() = {&HFF, &HFB, &H21}
+                                                        Array.Copy(WillFlowControl, 0, DataSend, DataSend.Length - 3, 3)
                                                     Case &H23
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim WillTermLoc As Byte() = {&HFF, &HFC, &H23}
-                                                        Array.Copy(WillTermLoc, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim WontXDisplayLocation As Byte() = {&HFF, &HFC, &H23}
+                                                        Array.Copy(WontXDisplayLocation, 0, DataSend, DataSend.Length - 3, 3)
                                                     Case &H27
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim WillEnvironment As Byte() = {&HFF, &HFC, &H27}
-                                                        Array.Copy(WillEnvironment, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim WontNewEnvironment As Byte() = {&HFF, &HFC, &H27}
+                                                        Array.Copy(WontNewEnvironment, 0, DataSend, DataSend.Length - 3, 3)
                                                 End Select
                                                 Index += 1
                                             ElseIf buffer(Index) = 250 Then
                                                 Index += 1
                                                 If buffer(Index) = 24 Then
                                                     ReDim Preserve DataSend(DataSend.Length + 10)
-                                                    Dim WillTermAns As Byte() = {255, 250, 24, 0, 118, 116, 49, 48, 48, 255, 240}
-                                                    Array.Copy(WillTermAns, 0, DataSend, DataSend.Length - 11, 11)
+                                                    Dim TermTypeAnswer As Byte() = {255, 250, 24, 0, 118, 116, 49, 48, 48, 255, 240}
+                                                    Array.Copy(TermTypeAnswer, 0, DataSend, DataSend.Length - 11, 11)
                                                 End If
                                                 ' This steps past the option byte and three more
                                                 ' bytes, so it assumes a 6-byte subnegotiation: 255,
@@ -312,12 +312,12 @@ Module TelCLI
                                                 Select Case buffer(Index)
                                                     Case &H1
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim DoEcho As Byte() = {255, 254, 1}
-                                                        Array.Copy(DoEcho, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim DontEcho As Byte() = {255, 254, 1}
+                                                        Array.Copy(DontEcho, 0, DataSend, DataSend.Length - 3, 3)
                                                     Case &H5
                                                         ReDim Preserve DataSend(DataSend.Length + 2)
-                                                        Dim DoStatus As Byte() = {255, 254, 5}
-                                                        Array.Copy(DoStatus, 0, DataSend, DataSend.Length - 3, 3)
+                                                        Dim DontStatus As Byte() = {255, 254, 5}
+                                                        Array.Copy(DontStatus, 0, DataSend, DataSend.Length - 3, 3)
                                                 End Select
                                                 Index += 1
                                             Else
