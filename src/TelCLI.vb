@@ -52,7 +52,7 @@ Module TelCLI
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf UnhandledExceptionTrapper
         ' The first argument must be the host and may not start with '-'. Otherwise only the usage
         ' text and system id are printed.
-        If (Environment.GetCommandLineArgs().Length > 1 AndAlso Not Environment.GetCommandLineArgs().GetValue(1).ToString.Chars(0) = "-") Then
+        If (Environment.GetCommandLineArgs().Length > 1 AndAlso Not Environment.GetCommandLineArgs()(1).Chars(0) = "-") Then
             If Environment.GetCommandLineArgs().Length > 1 Then
                 Dim ass As Assembly = Assembly.GetExecutingAssembly()
                 Dim p As String = Directory.GetCurrentDirectory()
@@ -128,19 +128,19 @@ Module TelCLI
                     Catch
                     End Try
                 End If
-                Host = Environment.GetCommandLineArgs().GetValue(1).ToString()
+                Host = Environment.GetCommandLineArgs()(1)
                 Dim i As Integer
                 For i = 1 To CmdArray.Length - 1
                     ' Only pieces of exactly two tokens become options. The letter is lowercased,
                     ' and a repeated option replaces the earlier value.
                     If CmdArray(i).Trim().Split(" "c).Length = 2 Then
-                        Dim command As String = CmdArray(i).Trim().Split(" "c).GetValue(0).ToString().Trim().ToLowerInvariant()
+                        Dim command As String = CmdArray(i).Trim().Split(" "c)(0).Trim().ToLowerInvariant()
                         Dim value As String = ""
                         If command = "s" Then
                             ' The greedy pattern spans from the first to the last double quote
                             ' in this option's own piece of the command line.
                             If Regex.Match(CmdArray(i), """.+""").Success Then
-                                value = Regex.Match(CmdArray(i), """(.+)""").Groups(1).Value.ToString.Replace("""", "")
+                                value = Regex.Match(CmdArray(i), """(.+)""").Groups(1).Value.Replace("""", "")
                             ElseIf Regex.Match(Environment.CommandLine, "\-s\s.+").Success Then
                                 ' Without quotes, the path runs from "-s " to the next " -" or the
                                 ' end of the line.
@@ -159,7 +159,7 @@ Module TelCLI
                                 End If
                             End If
                         Else
-                            value = CmdArray(i).Trim().Split(" "c).GetValue(1).ToString().Trim()
+                            value = CmdArray(i).Trim().Split(" "c)(1).Trim()
                         End If
                         If value <> "" Then
                             If Not CmdHash.ContainsKey(command) Then
@@ -171,7 +171,7 @@ Module TelCLI
                             Console.WriteLine(ControlChars.NewLine & Date.Now.ToString(DateFormat) & " - Parameter is missing for '" & command & "'")
                         End If
                     ElseIf CmdArray(i).Trim().Split(" "c).Length > 2 Then
-                        Dim command As String = CmdArray(i).Trim().Split(" "c).GetValue(0).ToString().Trim().ToLowerInvariant()
+                        Dim command As String = CmdArray(i).Trim().Split(" "c)(0).Trim().ToLowerInvariant()
                         If command = "s" Then
                             Dim value As String = CmdArray(i).Trim()
                             ' The warning does not stop parsing. Without quotes the stored path
@@ -179,7 +179,7 @@ Module TelCLI
                             If Not Regex.Match(value, ".\s"".+""").Success Then
                                 Console.WriteLine(ControlChars.NewLine & Date.Now.ToString(DateFormat) & " - Required parameter is missing")
                             End If
-                            value = Regex.Match(value, """(.+)""").Groups(1).Value.ToString.Replace("""", "")
+                            value = Regex.Match(value, """(.+)""").Groups(1).Value.Replace("""", "")
                             If Not CmdHash.ContainsKey(command) Then
                                 CmdHash.Add(command, value)
                             Else
@@ -329,9 +329,7 @@ Module TelCLI
 
                                     Loop While Index < buffer.Length
                                 Else
-                                    Dim strBuilder As New StringBuilder()
-                                    strBuilder.AppendFormat("{0}", System.Text.Encoding.UTF8.GetString(buffer, 0, bytesread))
-                                    Capture = strBuilder.ToString.Trim(CChar(ControlChars.NullChar))
+                                    Capture = System.Text.Encoding.UTF8.GetString(buffer, 0, bytesread).Trim(ControlChars.NullChar)
                                     Exit Do
                                 End If
                                 If DataSend.Length > 0 Then
@@ -345,8 +343,6 @@ Module TelCLI
                             For ActionIndex = 0 To Actions.Count - 1
                                 Try
                                     Dim action As ActionItem = CType(Actions(ActionIndex), ActionItem)
-                                    Console.ForegroundColor = ConsoleColor.Red
-                                    Console.ForegroundColor = oldcolor
                                     If action.Send Then
                                         ' Script text is lowercased on load, so everything sent is
                                         ' lowercase except the substituted user name and password.
@@ -384,7 +380,7 @@ Module TelCLI
                                                 Else
                                                     bytesread = 0
                                                 End If
-                                                strBuilder.AppendFormat("{0}", System.Text.Encoding.Default.GetString(buffer, 0, bytesread))
+                                                strBuilder.Append(System.Text.Encoding.Default.GetString(buffer, 0, bytesread))
                                                 ' The timer restarts only when more data is still
                                                 ' queued after a read, so the timeout measures time
                                                 ' since the last burst rather than total wait.
@@ -403,7 +399,7 @@ Module TelCLI
                                             End While
                                             ' This first removes color sequences ESC [ 32–36 … m,
                                             ' then any ESC followed by two characters.
-                                            Capture = Regex.Replace(strBuilder.ToString.Trim(CChar(ControlChars.NullChar)), "\u001B\[3[2-6][;1]*m", String.Empty)
+                                            Capture = Regex.Replace(strBuilder.ToString.Trim(ControlChars.NullChar), "\u001B\[3[2-6][;1]*m", String.Empty)
                                             Capture = Regex.Replace(Capture, "\u001B..", String.Empty)
                                         Else
                                             Capture = ""
@@ -591,10 +587,9 @@ Module TelCLI
     ''' </summary>
     Private Function ReadActions(ByVal ScenarioFile As String) As Boolean
         Try
-            Dim rx As New Regex("[a-z]", RegexOptions.IgnoreCase)
             Dim sr As StreamReader = New StreamReader(ScenarioFile)
             Dim lines As String() = Regex.Split(sr.ReadToEnd(), "\r\n")
-            Dim splitter As Regex = New Regex("""," & """")
+            Dim splitter As Regex = New Regex(""",""")
             Dim actioncount As Integer = 0
             sr.Close()
             For Each line As String In lines
