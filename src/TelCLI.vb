@@ -55,7 +55,7 @@ Module TelCLI
         If (Environment.GetCommandLineArgs().Length > 1 AndAlso Not Environment.GetCommandLineArgs()(1).Chars(0) = "-") Then
             If Environment.GetCommandLineArgs().Length > 1 Then
                 Dim ass As Assembly = Assembly.GetExecutingAssembly()
-                Dim p As String = Directory.GetCurrentDirectory()
+                Dim CurrentDir As String = Directory.GetCurrentDirectory()
                 ' The whole command line is split wherever whitespace is followed by '-'. Element
                 ' 0 holds the program and host, and the rest are "letter value" pieces, so a value
                 ' containing " -" is cut there.
@@ -150,7 +150,7 @@ Module TelCLI
                             ' directory. If neither exists the value is cleared and the option is
                             ' reported as missing.
                             If Not My.Computer.FileSystem.FileExists(value) Then
-                                value = p.TrimEnd("\"c) & "\" & value
+                                value = CurrentDir.TrimEnd("\"c) & "\" & value
                                 If Not My.Computer.FileSystem.FileExists(value) Then
                                     Console.ForegroundColor = ConsoleColor.Red
                                     Console.WriteLine(ControlChars.NewLine & Date.Now.ToString(DateFormat) & " - Script file not found; " & value)
